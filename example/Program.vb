@@ -2,7 +2,7 @@
 Imports nordedor
 
 Module Program
-    Sub Main()
+    Sub Main(ByVal args() As String)
         Dim scale As New Display()
         Console.WriteLine("Set_Start: " & scale.Set_Start())
 
@@ -11,6 +11,13 @@ Module Program
 
         scale.Set_PLU("Bread", 0.8, 0, Display.tipo_produto.unidade)
         Console.WriteLine("Bread  weight " & scale.Get_Peso() & "  PPI " & scale.Get_PPI() & "  total " & scale.Get_Total())
+
+        If args.Contains("lineo") Then
+            ' Lineo's text files in the current folder are exchanged each second until Enter.
+            scale.LineoStart()
+            Console.ReadLine()
+            scale.LineoStop()
+        End If
 
         scale.Set_Stop()
     End Sub

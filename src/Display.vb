@@ -186,6 +186,7 @@ Public Class Display
 
     <System.Runtime.InteropServices.ComVisible(True)> _
     Public Sub LineoStart()
+        GlobalVariables.txtintegration = 1
         mytimer.Start()
     End Sub
 
@@ -638,7 +639,7 @@ Public Class Display
     End Sub
 
     '------=========== Lineo Integration variables e functions =========------------
-    Private WithEvents mytimer As System.Timers.Timer
+    Private WithEvents mytimer As New System.Timers.Timer(1000)
 
     Private WithEvents mytimer_reader As System.Timers.Timer
 

@@ -138,6 +138,23 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub LineoFilesLoadThePluAndTakeWeightAndTotal()
+        display.Set_Start()
+        File.WriteAllText("C:\Lineo\lineobalance.txt", "12;Pears;3.99")
+        fake.Replies("43;0") = "12;0;0;Pears;1,250;3,99;4,99"
+        display.LineoStart()
+        WaitFor(Function() File.Exists("C:\Lineo\balancelineo.txt"))
+        Assert.Equal("0;Pears;3.99;0;1;", fake.NextMessage())
+        Assert.False(File.Exists("C:\Lineo\lineobalance.txt"))
+        Assert.Equal("12;1.250;4.99", File.ReadAllText("C:\Lineo\balancelineo.txt").Trim())
+        display.LineoStop()
+        File.Delete("C:\Lineo\balancelineo.txt")
+        fake.Replies("43;0") = "12;0;0;Pears;2,000;3,99;7,98"
+        Thread.Sleep(1500)
+        Assert.False(File.Exists("C:\Lineo\balancelineo.txt"))
+    End Sub
+
+    <Fact>
     Public Sub GetTareReadsModeAndTare()
         display.Set_Start()
         Assert.Equal(";1", CStr(display.Get_Tare()))
