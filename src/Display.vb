@@ -109,6 +109,23 @@ Public Class Display
         End Try
 
 
+        Try
+            'Scale hub: hub.dat line "port;baud". Get_Peso then answers from its "4;" lines.
+            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "hub.dat") Then
+
+                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "hub.dat")
+
+                tmp = f.ReadLine()
+
+                hubSerial = New SerialPort(tmp.Split(";"c)(0), tmp.Split(";"c)(1))
+                hubSerial.Open()
+                GlobalVariables.dllHubScale = True
+                Set_Start = 1
+            End If
+        Catch ex As Exception
+
+        End Try
+
         'INIT de listener
         Try
             ' The listener is created even when neither config file exists. Its success alone sets

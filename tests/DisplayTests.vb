@@ -155,6 +155,27 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub ScaleHubLinesAnswerGetPeso()
+        Using hub As New PtyPair()
+            File.WriteAllText(beside & "hub.dat", hub.Device & ";9600")
+            Assert.Equal(1, display.Set_Start())
+            display.Set_PLU("Pears", 3.99, 0, 0)
+            hub.WriteLine("4;0;1.250;x;x;x;0001000")
+            WaitFor(Function() CStr(display.Get_Peso()) = "1;1.250")
+            ' A unit product takes the fourth character of field 6 as its status.
+            display.Set_PLU("Bread", 0.8, 0, 1)
+            Assert.Equal("1;1.250", CStr(display.Get_Peso()))
+            hub.WriteLine("4;1;0.500;x;x;x;0000000")
+            WaitFor(Function() CStr(display.Get_Peso()) = "0;0.500")
+            hub.WriteLine("5;1;9.999;x;x;x;0001000")
+            Thread.Sleep(300)
+            Assert.Equal("0;0.500", CStr(display.Get_Peso()))
+            hub.WriteLine("4;bad")
+            WaitFor(Function() CStr(display.Get_Peso()) = "1;0.000")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetTareReadsModeAndTare()
         display.Set_Start()
         Assert.Equal(";1", CStr(display.Get_Tare()))
