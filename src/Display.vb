@@ -60,6 +60,7 @@ Public Class Display
                 Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat")
 
                 tmp = f.ReadLine()
+                f.Close()
 
                 ' com.dat line: "port;minimum weight;baud". If baud is missing or not numeric, the
                 ' port is opened with start_com's default.
@@ -89,6 +90,7 @@ Public Class Display
                 Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "fccd.dat")
 
                 tmp = f.ReadLine()
+                f.Close()
 
                 ' fccd.dat line: three ClientDisplay parameters and an optional fourth field. That
                 ' field is the interval in ms after which writes are re-enabled. If it is absent,
@@ -116,6 +118,7 @@ Public Class Display
                 Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "hub.dat")
 
                 tmp = f.ReadLine()
+                f.Close()
 
                 hubSerial = New SerialPort(tmp.Split(";"c)(0), tmp.Split(";"c)(1))
                 hubSerial.Open()
@@ -204,6 +207,9 @@ Public Class Display
     <System.Runtime.InteropServices.ComVisible(True)> _
     Public Sub LineoStart()
         GlobalVariables.txtintegration = 1
+        ' Set_Stop disposes the timer, so each start takes a new one.
+        mytimer.Dispose()
+        mytimer = New System.Timers.Timer(1000)
         mytimer.Start()
     End Sub
 
@@ -335,7 +341,7 @@ Public Class Display
             Catch ex As Exception
                 Return "1;0.000"
             End Try
-        ElseIf File.Exists("com.dat") Then
+        ElseIf File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat") Then
             Dim recentRead As Boolean = False
             Dim elapsed As TimeSpan
             Dim reply As String = func.Send_Message("4;0", "3", 120)
@@ -348,8 +354,9 @@ Public Class Display
                 recentRead = True
             End If
             GlobalVariables.last_get_peso = Now
-            ' The reply must hold at least two ';'-separated fields, or the index below throws to
-            ' the caller. Negative weights are reported as "0,000" with a comma decimal.
+            ' No answer ("-1") is reported as "0;-1", as in the branch below. Negative weights are
+            ' reported as "0,000" with a comma decimal.
+            If reply = "-1" Then Return "0;-1"
             Dim pesoParts() As String = reply.Replace(ChrW(20), "").Split(";"c)
             If pesoParts(1).Contains("-") Then
                 pesoParts(1) = "0,000"
@@ -361,7 +368,7 @@ Public Class Display
             If GlobalVariables.weight_type = 1 And CDbl(GlobalVariables.peso_serial.Replace("kg", "")) > 0 Then
                 If GlobalVariables.can_register Then
                     GlobalVariables.can_register = False
-                    GlobalVariables.last_weight = CDbl(GlobalVariables.peso_serial)
+                    GlobalVariables.last_weight = CDbl(GlobalVariables.peso_serial.Replace("kg", ""))
                 ElseIf Not recentRead Then
                     pesoParts(1) = "0,000"
                     reply = pesoParts(0) & ";" & pesoParts(1)
@@ -687,14 +694,13 @@ Public Class Display
                     sread.Close()
                     sread.Dispose()
                     GC.Collect()
+                    File.Delete("C:\Lineo\lineobalance.txt")
                     Dim aprice() As String = str.Split(";"c)
 
                     GlobalVariables.codigo_artigo = aprice(0)
                     ' The file holds "code;name;price" and is loaded as a unit-type PLU. It is
-                    ' deleted only after Set_PLU returns, so a line that fails to parse stays and
-                    ' is read again on every tick.
+                    ' deleted once read, so a line that fails to parse is reported once and dropped.
                     Set_PLU(aprice(1), aprice(2), 0, 1)
-                    File.Delete("C:\Lineo\lineobalance.txt")
                 Catch ex As Exception
                     MsgBox(ex.ToString())
                 End Try

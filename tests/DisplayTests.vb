@@ -23,7 +23,7 @@ Public Class DisplayTests
     Public Sub Dispose() Implements IDisposable.Dispose
         display.Set_Stop()
         fake.Dispose()
-        For Each name As String In {beside & "\com.dat", beside & "fccd.dat", beside & "hub.dat", beside & "\adc200.dat", "com.dat", "C:\Lineo\lineobalance.txt", "C:\Lineo\balancelineo.txt"}
+        For Each name As String In {beside & "\com.dat", beside & "fccd.dat", beside & "hub.dat", beside & "\adc200.dat", "C:\Lineo\lineobalance.txt", "C:\Lineo\balancelineo.txt"}
             File.Delete(name)
         Next
         GlobalVariables.dllHubScale = False
@@ -89,9 +89,9 @@ Public Class DisplayTests
     Public Sub ScaleBoardReadingsRegisterOncePerPlacement()
         Using board As New PtyPair()
             File.WriteAllText(beside & "\com.dat", board.Device & ";0.020;9600")
-            File.WriteAllText("com.dat", "")
             Assert.Equal(1, display.Set_Start())
             GlobalVariables.weight_type = 1
+            Assert.Equal("0;-1", CStr(display.Get_Peso()))
             fake.Replies("4;0") = "3;1;0.500"
             board.WriteLine("0.000kg")
             board.WriteLine("0.500kg")
@@ -139,6 +139,9 @@ Public Class DisplayTests
 
     <Fact>
     Public Sub LineoFilesLoadThePluAndTakeWeightAndTotal()
+        ' A restart takes the Lineo timer that Set_Stop disposed.
+        display.Set_Start()
+        display.Set_Stop()
         display.Set_Start()
         File.WriteAllText("C:\Lineo\lineobalance.txt", "12;Pears;3.99")
         fake.Replies("43;0") = "12;0;0;Pears;1,250;3,99;4,99"
@@ -152,6 +155,10 @@ Public Class DisplayTests
         fake.Replies("43;0") = "12;0;0;Pears;2,000;3,99;7,98"
         Thread.Sleep(1500)
         Assert.False(File.Exists("C:\Lineo\balancelineo.txt"))
+        ' A line that does not parse is dropped, not read again on every tick.
+        File.WriteAllText("C:\Lineo\lineobalance.txt", "13;Apples")
+        display.LineoStart()
+        WaitFor(Function() Not File.Exists("C:\Lineo\lineobalance.txt"))
     End Sub
 
     <Fact>
