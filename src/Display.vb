@@ -55,9 +55,9 @@ Public Class Display
 
         'Auto porta COM para balanca
         Try
-            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat") Then
+            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "\com.dat") Then
 
-                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat")
+                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory + "\com.dat")
 
                 tmp = f.ReadLine()
                 f.Close()
@@ -85,9 +85,9 @@ Public Class Display
 
         Try
             'Client serial for display de cliente
-            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "fccd.dat") Then
+            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "fccd.dat") Then
 
-                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "fccd.dat")
+                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory + "fccd.dat")
 
                 tmp = f.ReadLine()
                 f.Close()
@@ -113,9 +113,9 @@ Public Class Display
 
         Try
             'Scale hub: hub.dat line "port;baud". Get_Peso then answers from its "4;" lines.
-            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "hub.dat") Then
+            If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "hub.dat") Then
 
-                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "hub.dat")
+                Dim f As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory + "hub.dat")
 
                 tmp = f.ReadLine()
                 f.Close()
@@ -191,7 +191,7 @@ Public Class Display
         ' The message format depends on the scale setup. With com.dat present, args is not sent.
         ' With adc200Old set, the price has two decimals in the current culture. Otherwise it uses
         ' the default ToString.
-        If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat") Then
+        If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "\com.dat") Then
             ' Doubles joined with & use the current culture, so under a comma-decimal culture 0.5
             ' is sent as "0,5".
             func.Send_Message("0;" & nome & ";" & preco_ref & ";" & tara_assoc & ";" & tipo, "", 120)
@@ -341,7 +341,7 @@ Public Class Display
             Catch ex As Exception
                 Return "1;0.000"
             End Try
-        ElseIf File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\com.dat") Then
+        ElseIf File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "\com.dat") Then
             Dim recentRead As Boolean = False
             Dim elapsed As TimeSpan
             Dim reply As String = func.Send_Message("4;0", "3", 120)
@@ -610,11 +610,11 @@ Public Class Display
 
     Public Sub New()
         ' Check for the adc200 file
-        If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\adc200.dat") Then
+        If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "\adc200.dat") Then
             'ADC200<+>
             GlobalVariables.adctype = 1
 
-            Dim sr As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "\adc200.dat")
+            Dim sr As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory + "\adc200.dat")
             Dim spectext As String = sr.ReadToEnd()
             sr.Close()
             sr.Dispose()
