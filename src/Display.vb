@@ -334,7 +334,7 @@ Public Class Display
         ' fourth character of field 6 as status. Any parse failure yields "1;0.000".
         If GlobalVariables.dllHubScale Then
             Try
-                If GlobalVariables.actual_prod_type = 0 Then
+                If GlobalVariables.actual_prod_type = tipo_produto.kilograma Then
                     Return "1;" & GlobalVariables.lastReceived.Split(";"c)(2)
                 End If
                 Return GlobalVariables.lastReceived.Split(";"c)(6).Substring(3, 1) & ";" & GlobalVariables.lastReceived.Split(";"c)(2)
@@ -378,7 +378,7 @@ Public Class Display
         Else
             resp = func.Send_Message("4;0", "3", 120)
             If resp <> "-1" Then
-                If GlobalVariables.actual_prod_type = 0 Then
+                If GlobalVariables.actual_prod_type = tipo_produto.kilograma Then
                     Dim parts() As String = resp.Replace(ChrW(20), "").Split(";"c)
                     parts(0) = "1"
                     resp = parts(0) & ";" & parts(1)
@@ -575,7 +575,7 @@ Public Class Display
     <System.Runtime.InteropServices.ComVisible(True)> _
     Public Sub Register()
         ' Sends an empty unit-type PLU, which also sets actual_prod_type to 1.
-        Set_PLU("", 0, 0, 1)
+        Set_PLU("", 0, 0, tipo_produto.unidade)
     End Sub
 
     <System.Runtime.InteropServices.ComVisible(True)> _
@@ -700,7 +700,7 @@ Public Class Display
                     GlobalVariables.codigo_artigo = aprice(0)
                     ' The file holds "code;name;price" and is loaded as a unit-type PLU. It is
                     ' deleted once read, so a line that fails to parse is reported once and dropped.
-                    Set_PLU(aprice(1), aprice(2), 0, 1)
+                    Set_PLU(aprice(1), aprice(2), 0, tipo_produto.unidade)
                 Catch ex As Exception
                     MsgBox(ex.ToString())
                 End Try
@@ -755,7 +755,7 @@ Public Class Display
                 GlobalVariables.interactions -= 1
                 If GlobalVariables.interactions = 0 Then
                     GlobalVariables.codigo_artigo = 0
-                    Set_PLU("---", 0, 0, 1)
+                    Set_PLU("---", 0, 0, tipo_produto.unidade)
                     GlobalVariables.interactions = 10
                 End If
             Else

@@ -134,6 +134,6 @@ Module Program
 
     ''' <summary>Price times net weight for weight products, the price for unit products.</summary>
     Private Function Total() As String
-        Return If(tipo = 0, Math.Round(preco * Net(), 2), preco).ToString("0.00", CultureInfo.InvariantCulture)
+        Return If(tipo = nordedor.Display.tipo_produto.kilograma, Math.Round(preco * Net(), 2), preco).ToString("0.00", CultureInfo.InvariantCulture)
     End Function
 End Module
