@@ -733,15 +733,15 @@ Public Class Display
     Private Sub balancelineo()
         Dim str As String = ""
 
-        Dim nada As String = ""
+        Dim ppi As String = ""
         If GlobalVariables.txtintegration = 1 Then
             Try
                 str += GlobalVariables.codigo_artigo & ";"
-                nada = Get_PPI()
+                ppi = Get_PPI()
                 ' Builds "code;field3;field5" with dot decimals. Example: code 12 and PPI
                 ' "0;0;---;1,250;3,99;4,99" give "12;1.250;4.99". If Get_PPI fails, nothing is
                 ' written on this tick.
-                str += nada.Split(";"c)(3).Replace(",", ".") & ";" & nada.Split(";"c)(5).Replace(",", ".")
+                str += ppi.Split(";"c)(3).Replace(",", ".") & ";" & ppi.Split(";"c)(5).Replace(",", ".")
             Catch ex As Exception
 
                 Return
@@ -770,9 +770,9 @@ Public Class Display
     ''' Get_Peso.
     ''' </summary>
     Private Sub hubSerial_DataReceived(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs) Handles hubSerial.DataReceived
-        Dim work As String = hubSerial.ReadLine()
-        If work.StartsWith("4;") Then
-            GlobalVariables.lastReceived = work
+        Dim line As String = hubSerial.ReadLine()
+        If line.StartsWith("4;") Then
+            GlobalVariables.lastReceived = line
         End If
 
     End Sub
